@@ -197,6 +197,7 @@ Public Class FTP
         Dim request As FtpWebRequest = CType(WebRequest.Create(BuildServerUri(ftpPath)), FtpWebRequest)
         request.Credentials = New NetworkCredential(Username, Password)
         request.Proxy = Nothing
+        request.UsePassive = Passive
 
 
         ' With details the lines use the server's own listing format. Without them each line holds
@@ -215,15 +216,16 @@ Public Class FTP
 
         ' Each listing replaces the previous one, and GetDirectoryList reads from it.
         Files.Clear()
-        Do While reader.EndOfStream <> True
-            Files.Add(reader.ReadLine)
-        Loop
-
-
-        'cleanup
-        reader.Close()
-        responseStream.Close()
-        response.Close()
+        Try
+            Do While reader.EndOfStream <> True
+                Files.Add(reader.ReadLine)
+            Loop
+        Finally
+            'cleanup
+            reader.Close()
+            responseStream.Close()
+            response.Close()
+        End Try
 
 
         Return Files.Count

@@ -55,10 +55,14 @@ Public Class FTPTests
         Assert.Equal("", Client.ErrorTxt)
         Assert.Equal(10000, Client.Progress)
         Assert.Equal(Data, File.ReadAllBytes(Local))
-        ' The server logs the command that opened the data connection, but the log may arrive late.
+        ServerSaw(If(Passive, "PASV", "PORT"), Logged)
+    End Sub
+
+    ' The server logs the command that opened the data connection, but the log may arrive late.
+    Private Sub ServerSaw(ByVal Command As String, ByVal Logged As Integer)
         Dim Deadline As Date = Now.AddSeconds(5)
-        Do Until Server.Log.Skip(Logged).Any(Function(Line) Line IsNot Nothing AndAlso Line.Contains(If(Passive, "<- PASV", "<- PORT")))
-            Assert.True(Now < Deadline, "The server saw no " & If(Passive, "PASV", "PORT") & " command.")
+        Do Until Server.Log.Skip(Logged).Any(Function(Line) Line IsNot Nothing AndAlso Line.Contains("<- " & Command))
+            Assert.True(Now < Deadline, "The server saw no " & Command & " command.")
             Threading.Thread.Sleep(50)
         Loop
     End Sub
@@ -82,6 +86,10 @@ Public Class FTPTests
         Assert.Equal(2, Client.ListFTPDirectory("list", True))
         Assert.Matches("^-.* a\.txt$", Client.GetDirectoryList(1))
         Assert.Matches("^-.* b\.txt$", Client.GetDirectoryList(2))
+        Dim Logged As Integer = Server.Log.Count
+        Client.Passive = False
+        Assert.Equal(2, Client.ListFTPDirectory("list", False))
+        ServerSaw("PORT", Logged)
     End Sub
 
     <Fact>
