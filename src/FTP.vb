@@ -180,7 +180,7 @@ Public Class FTP
         request.UsePassive = Passive
 
         'Set the command method to delete (note that this is from System.Net.WebRequestMethods.Ftp'
-        request.Method = "DELE"
+        request.Method = WebRequestMethods.Ftp.DeleteFile
 
         'Perform the delete action and output the response, showing the status code and description from the FTP server'
         Dim response As FtpWebResponse = request.GetResponse()
