@@ -16,7 +16,7 @@ Public Class FTP
     ''' <summary>
     ''' One client serves every upload and download, so only one transfer can run at a time.
     ''' </summary>
-    Dim request As New MyWebClient
+    Dim client As New MyWebClient
     Dim _Username As String = ""
     Dim _Password As String = ""
     Dim _Host As String = ""
@@ -31,10 +31,10 @@ Public Class FTP
     Public Sub New()
         ' Transfers are asynchronous; the caller polls Progress, Complete and ErrorTxt, which
         ' these handlers keep current.
-        AddHandler request.UploadProgressChanged, AddressOf UploadProgress
-        AddHandler request.DownloadProgressChanged, AddressOf DownloadProgress
-        AddHandler request.UploadFileCompleted, AddressOf UploadComplete
-        AddHandler request.DownloadFileCompleted, AddressOf DownloadComplete
+        AddHandler client.UploadProgressChanged, AddressOf UploadProgress
+        AddHandler client.DownloadProgressChanged, AddressOf DownloadProgress
+        AddHandler client.UploadFileCompleted, AddressOf UploadComplete
+        AddHandler client.DownloadFileCompleted, AddressOf DownloadComplete
     End Sub
 
     Public Property Username() As String
@@ -98,28 +98,28 @@ Public Class FTP
     End Function
 
     Sub UploadFile(ByVal ftppath As String, ByVal localfile As String)
-        request.Credentials = New NetworkCredential(Username, Password)
+        client.Credentials = New NetworkCredential(Username, Password)
         ' Connect directly instead of through the system proxy.
-        request.Proxy = Nothing
-        request.UsePassive = Passive
+        client.Proxy = Nothing
+        client.UsePassive = Passive
         ' Reset the status before starting so a poll does not see the previous transfer's result.
         _Progress = 0
         _Complete = False
         _ErrorTxt = ""
-        request.UploadFileAsync(BuildServerUri(ftppath), localfile)
+        client.UploadFileAsync(BuildServerUri(ftppath), localfile)
     End Sub
     Sub DownloadFile(ByVal ftppath As String, ByVal localfile As String)
-        request.Credentials = New NetworkCredential(Username, Password)
-        request.Proxy = Nothing
-        request.UsePassive = Passive
+        client.Credentials = New NetworkCredential(Username, Password)
+        client.Proxy = Nothing
+        client.UsePassive = Passive
         _Progress = 0
 
         _Complete = False
         _ErrorTxt = ""
-        request.DownloadFileAsync(BuildServerUri(ftppath), localfile)
+        client.DownloadFileAsync(BuildServerUri(ftppath), localfile)
     End Sub
     Sub CancelTransfer()
-        request.CancelAsync()
+        client.CancelAsync()
     End Sub
     Private Sub UploadProgress(ByVal sender As Object, ByVal e As UploadProgressChangedEventArgs)
         Dim ReportProgress As Integer
