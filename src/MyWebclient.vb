@@ -3,15 +3,15 @@ Imports System.Net
 Public Class MyWebClient
     Inherits WebClient
 
-    Private mstrUsePassive As Boolean = True
-    Private mstrSendingFile As Boolean = False
+    Private mblnUsePassive As Boolean = True
+    Private mblnSendingFile As Boolean = False
 
     Public Property SendingFile() As Boolean
         Get
-            Return mstrSendingFile
+            Return mblnSendingFile
         End Get
         Set(ByVal value As Boolean)
-            mstrSendingFile = value
+            mblnSendingFile = value
         End Set
     End Property
 
@@ -19,10 +19,10 @@ Public Class MyWebClient
 
     Public Property UsePassive() As Boolean
         Get
-            Return mstrUsePassive
+            Return mblnUsePassive
         End Get
         Set(ByVal value As Boolean)
-            mstrUsePassive = value
+            mblnUsePassive = value
         End Set
     End Property
 
@@ -34,8 +34,8 @@ Public Class MyWebClient
     Protected Overrides Function GetWebRequest(ByVal address As System.Uri) As System.Net.WebRequest
 
         req = MyBase.GetWebRequest(address)
-        Debug.Print("Getting web request item using passive setting of " & mstrUsePassive)
-        req.UsePassive = mstrUsePassive
+        Debug.Print("Getting web request item using passive setting of " & mblnUsePassive)
+        req.UsePassive = mblnUsePassive
         Return req
     End Function
 End Class
